@@ -1,0 +1,59 @@
+Imports BravoMex.library
+Imports System.Windows.Forms
+Namespace Controls
+Class Form
+    Inherits System.Windows.Forms.Form
+    Friend fh As IntPtr
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        ' Setting both limits to the loaded size fixes the window at that size.
+        Dim a As Drawing.Size = Size
+        MaximumSize = a
+        MinimumSize = a
+    End Sub
+    Protected Overrides Sub CreateHandle()
+        MyBase.CreateHandle()
+        ' Icons can only be sent once the handle exists. fh is kept for the SetWindowPos call in
+        ' OnActivated.
+        fh = Handle
+        SendMessage(fh, &H80, meo, qL) 'WM_SETICON
+        SendMessage(fh, &H80, Nothing, qS)
+    End Sub
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        Select Case m.Msg
+            ' Not passed to the base, so cc stays the cursor everywhere over the window.
+            Case &H20 'WM_SETCURSOR
+                SetCursor(cc)
+                Return
+        End Select
+        MyBase.WndProc(m)
+    End Sub
+    Protected Overrides Sub OnActivated(e As EventArgs)
+        MyBase.OnActivated(e)
+        SetWindowPos(fh, imm, 0, 0, 0, 0, 19)
+    End Sub
+End Class
+Friend NotInheritable Class Button
+    Inherits System.Windows.Forms.Button
+    Private AW As Boolean, fh As IntPtr
+    Private Sub fff()
+        PostMessage(fh, &H160C, Nothing, meo)
+    End Sub
+    Protected Overrides Sub OnHandleCreated(e As EventArgs)
+        MyBase.OnHandleCreated(e)
+        fh = Handle
+        If AW Then fff()
+    End Sub
+    Public Sub New()
+        FlatStyle = FlatStyle.System
+    End Sub
+    ''' <summary>
+    ''' May be called before the handle exists. AW remembers the request, and OnHandleCreated posts
+    ''' it later.
+    ''' </summary>
+    Friend Sub ff()
+        AW = True
+        If IntPtr.Zero <> fh Then fff()
+    End Sub
+End Class
+End Namespace
