@@ -270,6 +270,54 @@ Friend Module AP
         End Try
         Return False
     End Function
+    ''' <summary>
+    ''' Fills library's values before any form is made. A folder given as the first argument is fixed.
+    ''' </summary>
+    Friend Sub iV()
+        BV = Application.ExecutablePath
+        wd = IO.Path.GetDirectoryName(BV)
+        Dim a() As String = Environment.GetCommandLineArgs()
+        RI = a.Length > 1
+        BX = If(RI, a(1), wd)
+        If Not BX.EndsWith("\") Then BX &= "\"
+        zO = If(New Security.Principal.WindowsPrincipal(Security.Principal.WindowsIdentity.GetCurrent()).IsInRole(Security.Principal.WindowsBuiltInRole.Administrator), 2, 1)
+        Using g As Drawing.Graphics = Drawing.Graphics.FromHwnd(IntPtr.Zero)
+            DPI = g.DpiX / 96
+            DPS = g.DpiY / 96
+        End Using
+        ' The dialogs are laid out for the message box font at Windows' 9 points; Mono's 11 would
+        ' leave the unpack button's text out.
+        sq = New Drawing.Font(Drawing.SystemFonts.MessageBoxFont.FontFamily, 9)
+        ' The icons are kept, not disposed, so that their handles stay valid.
+        Dim i As Drawing.Icon = Drawing.Icon.ExtractAssociatedIcon(BV)
+        qL = i.Handle
+        qS = New Drawing.Icon(i, SystemInformation.SmallIconSize).Handle
+        cc = Cursors.Arrow.Handle
+    End Sub
+    ''' <summary>
+    ''' Shows the dialog and, on OK, unpacks the cab resource into pth and starts the executable there.
+    ''' </summary>
+    Friend Sub pp()
+        Using f As New dialog
+            If f.ShowDialog() <> DialogResult.OK Then Return
+        End Using
+        ' GetFullPath keeps the trailing separator, and gives the form that started tools take.
+        pth = IO.Path.GetFullPath(BX)
+        Dim A0 As String = pth & "Ixratec Places.exe"
+        B2 = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".cab")
+        Using r As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("payload.cab"), w As IO.Stream = IO.File.Create(B2)
+            r.CopyTo(w)
+        End Using
+        If Not (ds(B2, pth, A0) OrElse dc(B2, pth, A0)) Then Throw New IO.IOException("Unpacking into " & pth & " has failed.")
+        AQ()
+        Dim s As New ProcessStartInfo(A0)
+        s.WorkingDirectory = pth
+        Using Process.Start(s)
+        End Using
+    End Sub
+    Friend Sub xs()
+        If B2 IsNot Nothing AndAlso fe(B2) Then IO.File.Delete(B2)
+    End Sub
     <STAThread>
     <Security.Permissions.SecurityPermission(Security.Permissions.SecurityAction.Demand, Flags:=Security.Permissions.SecurityPermissionFlag.ControlAppDomain)>
     Friend Sub Main()
@@ -278,8 +326,10 @@ Friend Module AP
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         ' With ThrowException, exceptions on the UI thread are not handled by Application; they
-        ' reach UnhandledException and so WM.
+        ' reach UnhandledException and so WM. Mono raises them as ThreadException instead, so WE
+        ' reports them there.
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException, False)
+        AddHandler Application.ThreadException, AddressOf WE
         Try
             Try
                 iV()

@@ -227,8 +227,14 @@ Unpack:
 	End Using
 
 	' Using accepts Nothing, which Process.Start can return for a URL.
+	Try
 	Using Process.Start(AbsolutePath)
 	End Using
+	Catch ex As ComponentModel.Win32Exception
+	' Mono can't hand an address to the desktop itself; its xdg-open opens it in the browser.
+	Using Process.Start("xdg-open", """" & AbsolutePath & """")
+	End Using
+	End Try
 
 	End If
 	End Sub

@@ -1,0 +1,80 @@
+Namespace Controls
+''' <summary>
+''' A 2-pixel etched line.
+''' </summary>
+Friend Class LineSeparator
+    Inherits Label
+    Public Sub New()
+        AutoSize = False
+        BorderStyle = BorderStyle.Fixed3D
+    End Sub
+End Class
+''' <summary>
+''' The coloured header band and its text.
+''' </summary>
+Friend Class HeaderLabel
+    Inherits Label
+    Public Sub New()
+        AutoSize = False
+        TextAlign = Drawing.ContentAlignment.MiddleLeft
+        Padding = gP(12, 0, 48, 0)
+        Font = New Drawing.Font(sq, Drawing.FontStyle.Bold)
+    End Sub
+End Class
+''' <summary>
+''' The header with the program's icon at its right end.
+''' </summary>
+Friend Class HeaderLabelIcon
+    Inherits HeaderLabel
+    Protected Overrides Sub OnPaint(e As PaintEventArgs)
+        MyBase.OnPaint(e)
+        If qL <> IntPtr.Zero Then e.Graphics.DrawIcon(Drawing.Icon.FromHandle(qL), Width - gS(44, 0).Width, (Height - 32) \ 2)
+    End Sub
+End Class
+''' <summary>
+''' A 32x32 icon beside the licence text.
+''' </summary>
+Friend Class Icon
+    Inherits PictureBox
+    Public Sub New()
+        SizeMode = PictureBoxSizeMode.Zoom
+        Image = Drawing.SystemIcons.Information.ToBitmap()
+    End Sub
+End Class
+''' <summary>
+''' The licence link label: it starts with no link, so the dialog's own links don't overlap one.
+''' </summary>
+Friend Class LinkLabel
+    Inherits System.Windows.Forms.LinkLabel
+    Public Sub New()
+        Links.Clear()
+    End Sub
+End Class
+''' <summary>
+''' The button bar at the bottom of a dialog, with a line along its top.
+''' </summary>
+Friend Class ActionsList
+    Inherits Panel
+    Protected Overrides Sub OnPaint(e As PaintEventArgs)
+        MyBase.OnPaint(e)
+        e.Graphics.DrawLine(Drawing.SystemPens.ControlDark, 0, 0, Width, 0)
+    End Sub
+End Class
+''' <summary>
+''' Windows Forms' folder browser: AV is its description, AO the folder shown and then chosen.
+''' </summary>
+Friend NotInheritable Class FolderBrowserDialog
+    Implements IDisposable
+    Private ReadOnly f As New System.Windows.Forms.FolderBrowserDialog
+    Friend AV As String, AO As String
+    Friend Function ShowDialog(h As IntPtr) As DialogResult
+        f.Description = AV
+        f.SelectedPath = AO
+        ShowDialog = f.ShowDialog(Control.FromHandle(h))
+        If ShowDialog = DialogResult.OK Then AO = f.SelectedPath
+    End Function
+    Public Sub Dispose() Implements IDisposable.Dispose
+        f.Dispose()
+    End Sub
+End Class
+End Namespace
