@@ -12,7 +12,8 @@ build:
 	dotnet build tests
 
 test: build
-	xvfb-run -a -s "-screen 0 1024x768x24" mono $(XUNIT) tests/bin/Debug/net48/BravoMex.Tests.dll -noappdomain -parallel none
+	# -noreset: a server that resets when its last client leaves drops the next one to connect.
+	xvfb-run -a -s "-screen 0 1024x768x24 -noreset" mono $(XUNIT) tests/bin/Debug/net48/BravoMex.Tests.dll -noappdomain -parallel none
 
 run: build
 	mono src/bin/Debug/net48/BravoMex.exe $(FOLDER)

@@ -95,13 +95,18 @@ Public Class Tests
     Sub FailedUnpackSavesAnErrorReportAndExitsWithItsCode()
         Dim report As String = IO.Path.Combine(NewFolder(), "report.txt")
         Using p As Process = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(Here, "BravoMex.exe") & """ """ & IO.Path.GetTempFileName() & """") With {.UseShellExecute = False})
-            Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""^Unpack Ixratec Places$"" mousemove --window %1 100 100 sleep 0.5 key alt+u"))
-            Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""Critical Error"" mousemove --window %1 50 50 sleep 0.5 key Return"))
-            Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""^Save Ixratec"" mousemove --window %1 100 100 sleep 1 type """ & report & """"))
-            Xdotool("key Return")
-            Assert.True(p.WaitForExit(60000))
-            ' IOException's HRESULT, 0x80131620, of which the exit status keeps the low byte.
-            Assert.Equal(&H20, p.ExitCode)
+            Try
+                Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""^Unpack Ixratec Places$"" mousemove --window %1 100 100 sleep 0.5 key alt+u"))
+                Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""Critical Error"" mousemove --window %1 50 50 sleep 0.5 key Return"))
+                ' The suggested file name shows once the save dialog is ready; the path replaces it.
+                Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""error report \(.*\)\.txt$"" mousemove --window %1 5 5 click 1 key ctrl+a type """ & report & """"))
+                Xdotool("key Return")
+                Assert.True(p.WaitForExit(60000))
+                ' IOException's HRESULT, 0x80131620, of which the exit status keeps the low byte.
+                Assert.Equal(&H20, p.ExitCode)
+            Finally
+                If Not p.HasExited Then p.Kill()
+            End Try
         End Using
         Dim s As String = IO.File.ReadAllText(report)
         Assert.StartsWith("NP20191013", s)
