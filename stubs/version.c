@@ -37,7 +37,7 @@ static const uint8_t *find(const uint8_t *d, long size, uint32_t *len)
     if (pe + 24 + optsize + sections * 40 > size || dir + 24 > optsize) return NULL;
     uint32_t rva = u32(opt + dir + 16), base = 0;
     const uint8_t *sec = opt + optsize, *root = NULL;
-    /* rva: the resource directory's address; off maps such an address to a file offset. */
+    /* rva: the resource directory's address; base turns an address in its section into a file offset. */
     for (uint32_t i = 0; i < sections; i++, sec += 40)
         if (rva >= u32(sec + 12) && rva < u32(sec + 12) + u32(sec + 8)) {
             base = u32(sec + 12) - u32(sec + 20);
