@@ -151,7 +151,17 @@ Friend Module AP
         ' Only the first exception to arrive reports and exits. Later ones, on any thread, block
         ' forever so they can't show a second dialog or race the exit.
         If Interlocked.Exchange(d, 1) = 0 Then
-            xu(ex)
+            ' The report's save dialog and clipboard need an STA thread, which a worker or pool
+            ' thread is not, so its exception is reported on a new STA thread. Mono needs none, and
+            ' there Exit can't end the process from another thread while this one waits here.
+            If CurrentThread.GetApartmentState() = Threading.ApartmentState.STA OrElse Type.GetType("Mono.Runtime") IsNot Nothing Then
+                xu(ex)
+            Else
+                Dim t As New Thread(Sub() xu(ex))
+                t.SetApartmentState(Threading.ApartmentState.STA)
+                t.Start()
+                t.Join()
+            End If
         Else
             Sleep(-1)
         End If

@@ -146,7 +146,7 @@ Inherits BravoMex.Controls.Form
 				MajorVersion	= Marshal.ReadInt16(bv, 18)
 				MinorVersion	= Marshal.ReadInt16(bv, 16)
 				BuildVersion	= Marshal.ReadInt16(bv, 22)
-				RevisionVersion	= Marshal.ReadInt16(bv, 12)
+				RevisionVersion	= Marshal.ReadInt16(bv, 20)
 			Else
 				GoTo Unpack
 			End If
@@ -194,9 +194,8 @@ Unpack:
 	Private Sub DirPreviewKeyDown(ByVal AJ As Object, ByVal e As PreviewKeyDownEventArgs) Handles dir.PreviewKeyDown
 	Select Case e.KeyCode
 	Case Keys.Enter
-		' Enter here accepts directly, and the name collision check in UnpackClick does not run.
-		DialogResult = DialogResult.OK
-		Me.Close()
+		' Enter here accepts as the unpack button does, through its name collision check.
+		UnpackClick(AJ, e)
 	Case Keys.Escape
 		Me.Close()
 	End Select
@@ -249,11 +248,11 @@ Unpack:
 	If NPD.Chars(NPD.Length - 1)<>"\"c Then _
 	NPD &= "\"
 
-	If library.BV.Equals(NPD & "Ixratec Places.exe") Then
+	If library.BV.Equals(NPD & "Ixratec Places.exe", StringComparison.OrdinalIgnoreCase) Then
 
 	Dim sy = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
 	If MsgBoxResult.Retry = sy Then
-		Dim fd As New BravoMex.Controls.FolderBrowserDialog
+		Using fd As New BravoMex.Controls.FolderBrowserDialog
 		fd.AV = SelectDirectoryDescription
 
 		' Repeats until a folder without a collision is chosen (Exit Do), or the user cancels
@@ -268,7 +267,7 @@ Unpack:
 			If NPD.Chars(NPD.Length - 1)<>"\"c Then _
 			NPD &= "\"
 	
-			If Not library.BV.Equals(NPD & "Ixratec Places" & ".exe") Then
+			If Not library.BV.Equals(NPD & "Ixratec Places" & ".exe", StringComparison.OrdinalIgnoreCase) Then
 				Exit Do
 			Else
 				sy = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
@@ -279,6 +278,7 @@ Unpack:
 			Exit Sub
 		End Select
 		Loop Until False
+		End Using
 
 		library.BX = NPD
 
