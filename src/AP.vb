@@ -45,12 +45,12 @@ Friend Module AP
                                 sb.Append("."c)
                                 sb.AppendLine(.Minor.ToString())
                             End With
-                            With library.GetVersion()
-                                sb.Append(.a.ToString())
+                            With Environment.OSVersion.Version
+                                sb.Append(.Major.ToString())
                                 sb.Append("."c)
-                                sb.Append(.b.ToString())
+                                sb.Append(.Minor.ToString())
                                 sb.Append("."c)
-                                sb.AppendLine(.u.ToString())
+                                sb.AppendLine(.Build.ToString())
                             End With
                             With My.Computer.Info
                                 ' Shifting right by 20 turns bytes into MiB; for example,
@@ -235,7 +235,7 @@ Friend Module AP
                                         f = ft
                                     ElseIf Not d.TryGetValue(os, f) Then
                                         ps = pth & ps
-                                        If Not fq(ps) Then IO.Directory.CreateDirectory(ps)
+                                        If Not IO.Directory.Exists(ps) Then IO.Directory.CreateDirectory(ps)
                                         Ot(0) = ps
                                         f = sl.InvokeMember("NameSpace", System.Reflection.BindingFlags.InvokeMethod, Nothing, ml, Ot)
                                         d.Add(os, f)
@@ -247,7 +247,7 @@ Friend Module AP
                                 j_(0) = oex
                                 sl.InvokeMember("CopyHere", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.IgnoreReturn, Nothing, f, j_)
                             Next
-                            Return fe(A0)
+                            Return IO.File.Exists(A0)
                         End If
                     End If
                 End If
@@ -274,7 +274,7 @@ Friend Module AP
                 Using p As Process = Process.Start(s)
                     p.WaitForExit()
                 End Using
-                Return fe(A0)
+                Return IO.File.Exists(A0)
             End With
         Catch
         End Try
@@ -326,7 +326,7 @@ Friend Module AP
         End Using
     End Sub
     Friend Sub xs()
-        If B2 IsNot Nothing AndAlso fe(B2) Then IO.File.Delete(B2)
+        If B2 IsNot Nothing AndAlso IO.File.Exists(B2) Then IO.File.Delete(B2)
     End Sub
     <STAThread>
     <Security.Permissions.SecurityPermission(Security.Permissions.SecurityAction.Demand, Flags:=Security.Permissions.SecurityPermissionFlag.ControlAppDomain)>

@@ -252,18 +252,18 @@ Unpack:
 
 	Dim sy = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
 	If MsgBoxResult.Retry = sy Then
-		Using fd As New BravoMex.Controls.FolderBrowserDialog
-		fd.AV = SelectDirectoryDescription
+		Using fd As New FolderBrowserDialog
+		fd.Description = SelectDirectoryDescription
 
 		' Repeats until a folder without a collision is chosen (Exit Do), or the user cancels
 		' (Exit Sub).
 		Do
-		fd.AO = NPD
+		fd.SelectedPath = NPD
 
-		Select Case fd.ShowDialog(fh)
+		Select Case fd.ShowDialog(Me)
 		Case DialogResult.OK
 
-			NPD = Path.GetFullPath(fd.AO)
+			NPD = Path.GetFullPath(fd.SelectedPath)
 			If NPD.Chars(NPD.Length - 1)<>"\"c Then _
 			NPD &= "\"
 	
@@ -299,14 +299,14 @@ Unpack:
 	Private Sub BrowseClick(ByVal s As Object, ByVal e As System.EventArgs) _
 	Handles ds.Click
 		Try
-		Using fd		= New BravoMex.Controls.FolderBrowserDialog
-		fd.AV	= SelectDirectoryDescription
+		Using fd		= New FolderBrowserDialog
+		fd.Description	= SelectDirectoryDescription
 		Dim NPD As String
 		Do
-		fd.AO = dir.Text
-		Select Case fd.ShowDialog(fh)
+		fd.SelectedPath = dir.Text
+		Select Case fd.ShowDialog(Me)
 		Case System.Windows.Forms.DialogResult.OK
-			NPD	= Path.GetFullPath(fd.AO)
+			NPD	= Path.GetFullPath(fd.SelectedPath)
 
 			If Not NPD.Chars(NPD.Length - 1)="\"c Then _
 			NPD &= "\"

@@ -17,15 +17,6 @@ Friend Module library
     Friend ReadOnly meo As New IntPtr(1), imm As New IntPtr(-1)
     Friend qL, qS, cc As IntPtr
 
-    Friend Structure OV
-        Friend a, b, u As Integer
-    End Structure
-
-    Friend Function GetVersion() As OV
-        Dim v As Version = Environment.OSVersion.Version
-        Return New OV With {.a = v.Major, .b = v.Minor, .u = v.Build}
-    End Function
-
     Friend Function gP(x As Integer, y As Integer) As Drawing.Point
         Return New Drawing.Point(CInt(x * DPI), CInt(y * DPS))
     End Function
@@ -34,13 +25,6 @@ Friend Module library
     End Function
     Friend Function gS(w As Integer, h As Integer) As Drawing.Size
         Return New Drawing.Size(CInt(w * DPI), CInt(h * DPS))
-    End Function
-
-    Friend Function fq(p As String) As Boolean
-        Return IO.Directory.Exists(p)
-    End Function
-    Friend Function fe(p As String) As Boolean
-        Return IO.File.Exists(p)
     End Function
 
     Friend Declare Function SendMessage Lib "user32" (hWnd As IntPtr, Msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr

@@ -60,21 +60,4 @@ Friend Class ActionsList
         e.Graphics.DrawLine(Drawing.SystemPens.ControlDark, 0, 0, Width, 0)
     End Sub
 End Class
-''' <summary>
-''' Windows Forms' folder browser: AV is its description, AO the folder shown and then chosen.
-''' </summary>
-Friend NotInheritable Class FolderBrowserDialog
-    Implements IDisposable
-    Private ReadOnly f As New System.Windows.Forms.FolderBrowserDialog
-    Friend AV As String, AO As String
-    Friend Function ShowDialog(h As IntPtr) As DialogResult
-        f.Description = AV
-        f.SelectedPath = AO
-        ShowDialog = f.ShowDialog(Control.FromHandle(h))
-        If ShowDialog = DialogResult.OK Then AO = f.SelectedPath
-    End Function
-    Public Sub Dispose() Implements IDisposable.Dispose
-        f.Dispose()
-    End Sub
-End Class
 End Namespace
