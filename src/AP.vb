@@ -63,14 +63,14 @@ Friend Module AP
                         End Try
 
                         Try
-                            .AppendLine((library.DPI * 100).ToString() & "%")
-                            .AppendLine((library.DPS * 100).ToString() & "%")
+                            .AppendLine((library.ScaleX * 100).ToString() & "%")
+                            .AppendLine((library.ScaleY * 100).ToString() & "%")
                             If IntPtr.Size = 8 Then
                                 .AppendLine("x64")
                             Else
                                 .AppendLine("x32")
                             End If
-                            .AppendLine(library.BV)
+                            .AppendLine(library.PackagePath)
                         Catch
                             .AppendLine("F2")
                         End Try
@@ -180,7 +180,7 @@ Friend Module AP
         Try
             Dim s As New ProcessStartInfo()
             s.UseShellExecute = False
-            s.WorkingDirectory = wd
+            s.WorkingDirectory = PackageDir
             s.FileName = "icacls"
             s.CreateNoWindow = True
             s.RedirectStandardOutput = True
@@ -284,25 +284,25 @@ Friend Module AP
     ''' Fills library's values before any form is made. A folder given as the first argument is fixed.
     ''' </summary>
     Friend Sub iV()
-        BV = Application.ExecutablePath
-        wd = IO.Path.GetDirectoryName(BV)
+        PackagePath = Application.ExecutablePath
+        PackageDir = IO.Path.GetDirectoryName(PackagePath)
         Dim a() As String = Environment.GetCommandLineArgs()
-        RI = a.Length > 1
-        BX = If(RI, a(1), wd)
-        If Not BX.EndsWith("\") Then BX &= "\"
-        zO = If(New Security.Principal.WindowsPrincipal(Security.Principal.WindowsIdentity.GetCurrent()).IsInRole(Security.Principal.WindowsBuiltInRole.Administrator), 2, 1)
+        UnpackDirFixed = a.Length > 1
+        UnpackDir = If(UnpackDirFixed, a(1), PackageDir)
+        If Not UnpackDir.EndsWith("\") Then UnpackDir &= "\"
+        ElevationLevel = If(New Security.Principal.WindowsPrincipal(Security.Principal.WindowsIdentity.GetCurrent()).IsInRole(Security.Principal.WindowsBuiltInRole.Administrator), 2, 1)
         Using g As Drawing.Graphics = Drawing.Graphics.FromHwnd(IntPtr.Zero)
-            DPI = g.DpiX / 96
-            DPS = g.DpiY / 96
+            ScaleX = g.DpiX / 96
+            ScaleY = g.DpiY / 96
         End Using
         ' The dialogs are laid out for the message box font at Windows' 9 points; Mono's 11 would
         ' leave the unpack button's text out.
-        sq = New Drawing.Font(Drawing.SystemFonts.MessageBoxFont.FontFamily, 9)
+        DialogFont = New Drawing.Font(Drawing.SystemFonts.MessageBoxFont.FontFamily, 9)
         ' The icons are kept, not disposed, so that their handles stay valid.
-        Dim i As Drawing.Icon = Drawing.Icon.ExtractAssociatedIcon(BV)
-        qL = i.Handle
-        qS = New Drawing.Icon(i, SystemInformation.SmallIconSize).Handle
-        cc = Cursors.Arrow.Handle
+        Dim i As Drawing.Icon = Drawing.Icon.ExtractAssociatedIcon(PackagePath)
+        LargeIcon = i.Handle
+        SmallIcon = New Drawing.Icon(i, SystemInformation.SmallIconSize).Handle
+        ArrowCursor = Cursors.Arrow.Handle
     End Sub
     ''' <summary>
     ''' Shows the dialog and, on OK, unpacks the cab resource into pth and starts the executable there.
@@ -312,7 +312,7 @@ Friend Module AP
             If f.ShowDialog() <> DialogResult.OK Then Return
         End Using
         ' GetFullPath keeps the trailing separator, and gives the form that started tools take.
-        pth = IO.Path.GetFullPath(BX)
+        pth = IO.Path.GetFullPath(UnpackDir)
         Dim A0 As String = pth & "Ixratec Places.exe"
         B2 = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".cab")
         Using r As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("payload.cab"), w As IO.Stream = IO.File.Create(B2)

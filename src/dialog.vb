@@ -33,45 +33,45 @@ Inherits BravoMex.Controls.Form
 	Public Sub New()
 	MyClass.SuspendLayout()
 
-	dir.Location = library.gP(143, 86)
+	dir.Location = library.ScaledPoint(143, 86)
 	dir.ReadOnly = True
-	dir.Size = library.gS(254, 20)
+	dir.Size = library.ScaledSize(254, 20)
 	dir.TabIndex = 3
 	dir.TabStop = false
-	dir.Text = library.BX
-	ds.Location = library.gP(402, 85)
-	ds.Size = library.gS(34, 24)
+	dir.Text = library.UnpackDir
+	ds.Location = library.ScaledPoint(402, 85)
+	ds.Size = library.ScaledSize(34, 24)
 	ds.TabIndex = 4
 	ds.Text = "..."
 	ds.UseVisualStyleBackColor = true
-	if library.RI Then ds.Enabled = false
+	if library.UnpackDirFixed Then ds.Enabled = false
 
 	btn2.DialogResult = DialogResult.Cancel
-	btn2.Location = library.gP(227, 124)
-	btn2.Size = library.gS(67, 23)
+	btn2.Location = library.ScaledPoint(227, 124)
+	btn2.Size = library.ScaledSize(67, 23)
 	btn2.TabIndex = 2
 	pn.TabStop = true
 	btn2.Text = "C&ancel"
 	btn2.UseVisualStyleBackColor = true
-	pn.Location = library.gP(300, 124)
-	pn.Size = library.gS(136, 23)
+	pn.Location = library.ScaledPoint(300, 124)
+	pn.Size = library.ScaledSize(136, 23)
 	pn.TabIndex = 1
 	pn.TabStop = true
 	pn.Text = "&Unpack and launch"
 	pn.UseVisualStyleBackColor = true
 	' Must follow pn.Text, which states the action the header question asks about.
-	if library.zO>1 then pn.ff()
+	if library.ElevationLevel>1 then pn.ff()
 
-	eln.Location = library.gP(12, 84)
-	eln.Size = library.gS(126, 24)
+	eln.Location = library.ScaledPoint(12, 84)
+	eln.Size = library.ScaledSize(126, 24)
 	eln.TabIndex = 3
 	eln.Text = "Application directory:"
 	eln.TextAlign = System.Drawing.ContentAlignment.MiddleRight
 
 	lci.SuspendLayout()
 	lci.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
-	lci.Location = library.gP(56, 181)
-	lci.Size = library.gS(380, 42)
+	lci.Location = library.ScaledPoint(56, 181)
+	lci.Size = library.ScaledSize(380, 42)
 	lci.TabIndex = 0
 	lci.Text = "By using this application you acknowledge and agree with terms of its license agreement. Read license agreement."
 	' Link offsets index into lci.Text: "license agreement" starts at 70 and runs 17 characters,
@@ -83,25 +83,25 @@ Inherits BravoMex.Controls.Form
 	End With
 	lci.ResumeLayout(false)
 	
-	ici.Location = library.gP(12, 184)
-	ici.Margin = library.gP(3, 14, 3, 14)
-	ici.Size = library.gS(32, 32)
+	ici.Location = library.ScaledPoint(12, 184)
+	ici.Margin = library.ScaledPadding(3, 14, 3, 14)
+	ici.Size = library.ScaledSize(32, 32)
 	ici.TabIndex = 1
 	ici.TabStop = false
 
 	hl1.Dock = System.Windows.Forms.DockStyle.Top
 	hl1.ForeColor = Drawing.Color.White
-	hl1.Location = library.gP(0, 0)
-	hl1.Size = library.gS(450, 52)
+	hl1.Location = library.ScaledPoint(0, 0)
+	hl1.Size = library.ScaledSize(450, 52)
 	hl1.TabIndex = 2
 	hl1.TabStop = false
 
-	npnl1.Location = library.gP(0, 165)
-	npnl1.Size = library.gS(450, 2)
+	npnl1.Location = library.ScaledPoint(0, 165)
+	npnl1.Size = library.ScaledSize(450, 2)
 	npnl1.TabIndex = 5
 	npnl1.TabStop = false
 
-	ClientSize = library.gS(450, 232)
+	ClientSize = library.ScaledSize(450, 232)
 	With Me.Controls
 		.Add(ici)
 		.Add(hl1)
@@ -115,7 +115,7 @@ Inherits BravoMex.Controls.Form
 	End With
 	MaximizeBox = false
 	MinimizeBox = false
-	MyClass.Font = library.sq
+	MyClass.Font = library.DialogFont
 	SizeGripStyle = SizeGripStyle.Hide
 	StartPosition = FormStartPosition.CenterScreen
 	' Runs after hl1 and pn have been added, because it sets their colour, text and focus.
@@ -127,7 +127,7 @@ Inherits BravoMex.Controls.Form
 	Dim bp, bv, bSize2 As IntPtr
 
 	Try
-		Dim vs As String = library.BX & "Ixratec Places.exe"
+		Dim vs As String = library.UnpackDir & "Ixratec Places.exe"
 		' A size of 0 means the executable is missing or has no version resource, which falls
 		' through to a fresh unpack.
 		Dim bSize As Integer = library.GetFileVersionInfoSize(vs, IntPtr.Zero)
@@ -159,18 +159,18 @@ Inherits BravoMex.Controls.Form
 			End Try
 
 			If MajorVersion = 19 AndAlso MinorVersion = 10 AndAlso BuildVersion = 13 AndAlso RevisionVersion = 0 Then
-				hl1.BackColor = library.BN
+				hl1.BackColor = library.UnpackAgainColor
 				hl1.Text = UnpackAgainQuestion
 				Me.Text = UnpackAgainTitle
 			ElseIf MajorVersion > 2000 OrElse MajorVersion < 19 OrElse
 				(MajorVersion = 19 AndAlso (MinorVersion < 10 OrElse
 				(MinorVersion = 10 AndAlso (BuildVersion < 13 OrElse
 				(BuildVersion = 13 AndAlso RevisionVersion <= 13))))) Then
-				hl1.BackColor = library.BP
+				hl1.BackColor = library.UpdateColor
 				hl1.Text = UpdateQuestion
 				Me.Text = UpdateTitle
 			Else
-				hl1.BackColor = library.BR
+				hl1.BackColor = library.RevertColor
 				hl1.Text = RevertQuestion
 				Me.Text = RevertTitle
 			End If
@@ -184,7 +184,7 @@ Inherits BravoMex.Controls.Form
 
 ' Also reached after any exception above, because the Catch block only swallows it.
 Unpack:
-	hl1.BackColor = library.BQ
+	hl1.BackColor = library.UnpackColor
 	hl1.Text = UnpackQuestion
 	Me.Text = UnpackTitle
 	pn.Focus()
@@ -248,7 +248,7 @@ Unpack:
 	If NPD.Chars(NPD.Length - 1)<>"\"c Then _
 	NPD &= "\"
 
-	If library.BV.Equals(NPD & "Ixratec Places.exe", StringComparison.OrdinalIgnoreCase) Then
+	If library.PackagePath.Equals(NPD & "Ixratec Places.exe", StringComparison.OrdinalIgnoreCase) Then
 
 	Dim sy = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
 	If MsgBoxResult.Retry = sy Then
@@ -267,7 +267,7 @@ Unpack:
 			If NPD.Chars(NPD.Length - 1)<>"\"c Then _
 			NPD &= "\"
 	
-			If Not library.BV.Equals(NPD & "Ixratec Places" & ".exe", StringComparison.OrdinalIgnoreCase) Then
+			If Not library.PackagePath.Equals(NPD & "Ixratec Places" & ".exe", StringComparison.OrdinalIgnoreCase) Then
 				Exit Do
 			Else
 				sy = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
@@ -280,7 +280,7 @@ Unpack:
 		Loop Until False
 		End Using
 
-		library.BX = NPD
+		library.UnpackDir = NPD
 
 	Else
 		Exit Sub
@@ -310,7 +310,7 @@ Unpack:
 
 			If Not NPD.Chars(NPD.Length - 1)="\"c Then _
 			NPD &= "\"
-			If Not library.BV.Equals(NPD & "Ixratec Places" & ".exe", StringComparison.OrdinalIgnoreCase) Then
+			If Not library.PackagePath.Equals(NPD & "Ixratec Places" & ".exe", StringComparison.OrdinalIgnoreCase) Then
 				Exit Do
 			End If
 			If MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption) <> MsgBoxResult.Retry Then
@@ -322,9 +322,9 @@ Unpack:
 		End Select
 		Loop Until False
 		dir.Text = NPD
-		' library.BX must be set before UpdateHeader, which reads the installed version from this
-		' folder.
-		library.BX = NPD
+		' library.UnpackDir must be set before UpdateHeader, which reads the installed version from
+		' this folder.
+		library.UnpackDir = NPD
 		UpdateHeader()
 		End Using
 		Catch

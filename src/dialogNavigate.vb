@@ -14,7 +14,7 @@ Inherits BravoMex.Controls.Form
 	Private	WithEvents					txn				As TextBox
 
 	Public Sub New(ByVal AbsolutePath As String)
-	Dim cS		= library.gS(75, 23)
+	Dim cS		= library.ScaledSize(75, 23)
 	MyClass.ac		= New BravoMex.Controls.ActionsList
 	MyClass.bcn		= New Button
 	MyClass.bok		= New Button
@@ -32,16 +32,16 @@ Inherits BravoMex.Controls.Form
 	End With
 
 	MyClass.ac.Dock = DockStyle.Bottom
-	MyClass.ac.Size = library.gS(496, 42)
+	MyClass.ac.Size = library.ScaledSize(496, 42)
 	MyClass.ac.TabIndex = 4
 
-	MyClass.bcn.Location = library.gP(411, 11)
+	MyClass.bcn.Location = library.ScaledPoint(411, 11)
 	MyClass.bcn.Size = cS
 	MyClass.bcn.TabIndex = 0
 	MyClass.bcn.Text = "No"
 	MyClass.bcn.UseVisualStyleBackColor = True
 
-	MyClass.bok.Location = library.gP(330, 11)
+	MyClass.bok.Location = library.ScaledPoint(330, 11)
 	MyClass.bok.Size = cS
 	MyClass.bok.TabIndex = 5
 	MyClass.bok.Text = "Yes"
@@ -50,24 +50,24 @@ Inherits BravoMex.Controls.Form
 	MyClass.hl1.Dock = DockStyle.Top
 	MyClass.hl1.BackColor = Drawing.Color.FromArgb(-5004344)
 	MyClass.hl1.ForeColor = Drawing.Color.FromArgb(-1)
-	MyClass.hl1.Size = library.gS(496, 45)
+	MyClass.hl1.Size = library.ScaledSize(496, 45)
 	MyClass.hl1.TabIndex = 1
 	MyClass.hl1.Text = "Do you want to open this network resource?"
 
-	MyClass.l1.Location = library.gP(11, 92)
-	MyClass.l1.Size = library.gS(475, 140)
+	MyClass.l1.Location = library.ScaledPoint(11, 92)
+	MyClass.l1.Size = library.ScaledSize(475, 140)
 	MyClass.l1.TabIndex = 3
 	MyClass.l1.Text = "In context of personal data (information relating to an identified or identifiable person or entity) privacy please mind that when accessing network resource there might be system logs, statistics or any other as well as custom privacy policies and terms of use." & vbNewLine & vbNewLine & "System logs are information like for example IP address (unique number defining access point used to connect to given network resource), what made request, date and time of a request and what is requested - that server providing some network resource might store, when attempting to access network resource it might provide."
 
-	MyClass.l2.Location = library.gP(12, 60)
+	MyClass.l2.Location = library.ScaledPoint(12, 60)
 	MyClass.l2.AutoSize = True
-	MyClass.l2.MaximumSize = library.gS(112, 17)
+	MyClass.l2.MaximumSize = library.ScaledSize(112, 17)
 	MyClass.l2.TabIndex = 2
 	MyClass.l2.Text = "Network resource:"
 
-	MyClass.txn.Location = library.gP(130, 57)
+	MyClass.txn.Location = library.ScaledPoint(130, 57)
 	MyClass.txn.ReadOnly = True
-	MyClass.txn.Size = library.gS(356, 20)
+	MyClass.txn.Size = library.ScaledSize(356, 20)
 	MyClass.txn.Text = AbsolutePath
 	MyClass.txn.TabIndex = 2
 
@@ -81,8 +81,8 @@ Inherits BravoMex.Controls.Form
 
 	MyClass.MaximizeBox = False
 	MyClass.MinimizeBox = False
-	MyClass.Font = library.sq
-	MyClass.ClientSize = library.gS(496, 275)
+	MyClass.Font = library.DialogFont
+	MyClass.ClientSize = library.ScaledSize(496, 275)
 	MyClass.StartPosition = FormStartPosition.CenterScreen
 	MyClass.Text = "Open Network Resource?"
 

@@ -2,29 +2,33 @@ Friend Module library
     ''' <summary>
     ''' The screen's horizontal and vertical scale: 1 at 96 dpi.
     ''' </summary>
-    Friend DPI As Single = 1, DPS As Single = 1
-    Friend sq As Drawing.Font
+    Friend ScaleX As Single = 1, ScaleY As Single = 1
+    Friend DialogFont As Drawing.Font
     ''' <summary>
-    ''' BX is the folder to unpack into, BV the package's own file and wd its folder. RI True fixes
-    ''' BX; zO above 1 puts the elevation shield on the unpack button.
+    ''' UnpackDir is the folder to unpack into, PackagePath the package's own file and PackageDir
+    ''' its folder. UnpackDirFixed True fixes UnpackDir; ElevationLevel above 1 puts the elevation
+    ''' shield on the unpack button.
     ''' </summary>
-    Friend BX As String, BV As String, wd As String, RI As Boolean, zO As Integer
+    Friend UnpackDir As String, PackagePath As String, PackageDir As String, UnpackDirFixed As Boolean,
+        ElevationLevel As Integer
     ''' <summary>
     ''' Header colours for unpack again, update, revert and unpack.
     ''' </summary>
-    Friend ReadOnly BN As Drawing.Color = Drawing.Color.FromArgb(0, 120, 90), BP As Drawing.Color = Drawing.Color.FromArgb(0, 99, 177),
-        BR As Drawing.Color = Drawing.Color.FromArgb(180, 70, 20), BQ As Drawing.Color = Drawing.Color.FromArgb(70, 70, 150)
-    Friend ReadOnly meo As New IntPtr(1), imm As New IntPtr(-1)
-    Friend qL, qS, cc As IntPtr
+    Friend ReadOnly UnpackAgainColor As Drawing.Color = Drawing.Color.FromArgb(0, 120, 90),
+        UpdateColor As Drawing.Color = Drawing.Color.FromArgb(0, 99, 177),
+        RevertColor As Drawing.Color = Drawing.Color.FromArgb(180, 70, 20),
+        UnpackColor As Drawing.Color = Drawing.Color.FromArgb(70, 70, 150)
+    Friend ReadOnly IntPtrOne As New IntPtr(1), HwndTopmost As New IntPtr(-1)
+    Friend LargeIcon, SmallIcon, ArrowCursor As IntPtr
 
-    Friend Function gP(x As Integer, y As Integer) As Drawing.Point
-        Return New Drawing.Point(CInt(x * DPI), CInt(y * DPS))
+    Friend Function ScaledPoint(x As Integer, y As Integer) As Drawing.Point
+        Return New Drawing.Point(CInt(x * ScaleX), CInt(y * ScaleY))
     End Function
-    Friend Function gP(l As Integer, t As Integer, r As Integer, b As Integer) As Padding
-        Return New Padding(CInt(l * DPI), CInt(t * DPS), CInt(r * DPI), CInt(b * DPS))
+    Friend Function ScaledPadding(l As Integer, t As Integer, r As Integer, b As Integer) As Padding
+        Return New Padding(CInt(l * ScaleX), CInt(t * ScaleY), CInt(r * ScaleX), CInt(b * ScaleY))
     End Function
-    Friend Function gS(w As Integer, h As Integer) As Drawing.Size
-        Return New Drawing.Size(CInt(w * DPI), CInt(h * DPS))
+    Friend Function ScaledSize(w As Integer, h As Integer) As Drawing.Size
+        Return New Drawing.Size(CInt(w * ScaleX), CInt(h * ScaleY))
     End Function
 
     Friend Declare Function SendMessage Lib "user32" (hWnd As IntPtr, Msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr

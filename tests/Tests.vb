@@ -47,7 +47,7 @@ Public Class Tests
     <Fact>
     Sub HeaderTellsTheFoldersState()
         Dim d As String = NewFolder()
-        library.BX = d & "\"
+        library.UnpackDir = d & "\"
         For Each c As String() In {
             ({Nothing, "Unpack Ixratec Places"}),
             ({IO.Path.Combine(Here, "..\..\..\..\stubs\payload\bin\Debug\net48\Ixratec Places.exe"), "Unpack again Ixratec Places"}),
@@ -63,7 +63,7 @@ Public Class Tests
     <Fact>
     Sub UnpackPutsTheApplicationInAFreshFolderAndStartsIt()
         Dim d As String = NewFolder()
-        library.BX = d & "\"
+        library.UnpackDir = d & "\"
         Using Press("&Unpack and launch")
             AP.pp()
         End Using
@@ -75,7 +75,7 @@ Public Class Tests
 
     <Fact>
     Sub UnpackIntoAFolderThatCantBeMadeThrows()
-        library.BX = IO.Path.GetTempFileName() & "\"
+        library.UnpackDir = IO.Path.GetTempFileName() & "\"
         Using Press("&Unpack and launch")
             Assert.Throws(Of IO.IOException)(Sub() AP.pp())
         End Using

@@ -17,8 +17,8 @@ Friend Class HeaderLabel
     Public Sub New()
         AutoSize = False
         TextAlign = Drawing.ContentAlignment.MiddleLeft
-        Padding = gP(12, 0, 48, 0)
-        Font = New Drawing.Font(sq, Drawing.FontStyle.Bold)
+        Padding = ScaledPadding(12, 0, 48, 0)
+        Font = New Drawing.Font(DialogFont, Drawing.FontStyle.Bold)
     End Sub
 End Class
 ''' <summary>
@@ -28,7 +28,7 @@ Friend Class HeaderLabelIcon
     Inherits HeaderLabel
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         MyBase.OnPaint(e)
-        If qL <> IntPtr.Zero Then e.Graphics.DrawIcon(Drawing.Icon.FromHandle(qL), Width - gS(44, 0).Width, (Height - 32) \ 2)
+        If LargeIcon <> IntPtr.Zero Then e.Graphics.DrawIcon(Drawing.Icon.FromHandle(LargeIcon), Width - ScaledSize(44, 0).Width, (Height - 32) \ 2)
     End Sub
 End Class
 ''' <summary>

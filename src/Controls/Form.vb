@@ -16,28 +16,28 @@ Class Form
         ' Icons can only be sent once the handle exists. fh is kept for the SetWindowPos call in
         ' OnActivated.
         fh = Handle
-        SendMessage(fh, &H80, meo, qL) 'WM_SETICON
-        SendMessage(fh, &H80, Nothing, qS)
+        SendMessage(fh, &H80, IntPtrOne, LargeIcon) 'WM_SETICON
+        SendMessage(fh, &H80, Nothing, SmallIcon)
     End Sub
     Protected Overrides Sub WndProc(ByRef m As Message)
         Select Case m.Msg
-            ' Not passed to the base, so cc stays the cursor everywhere over the window.
+            ' Not passed to the base, so ArrowCursor stays the cursor everywhere over the window.
             Case &H20 'WM_SETCURSOR
-                SetCursor(cc)
+                SetCursor(ArrowCursor)
                 Return
         End Select
         MyBase.WndProc(m)
     End Sub
     Protected Overrides Sub OnActivated(e As EventArgs)
         MyBase.OnActivated(e)
-        SetWindowPos(fh, imm, 0, 0, 0, 0, 19)
+        SetWindowPos(fh, HwndTopmost, 0, 0, 0, 0, 19)
     End Sub
 End Class
 Friend NotInheritable Class Button
     Inherits System.Windows.Forms.Button
     Private AW As Boolean, fh As IntPtr
     Private Sub fff()
-        PostMessage(fh, &H160C, Nothing, meo)
+        PostMessage(fh, &H160C, Nothing, IntPtrOne)
     End Sub
     Protected Overrides Sub OnHandleCreated(e As EventArgs)
         MyBase.OnHandleCreated(e)
