@@ -2,7 +2,7 @@ Public Class Tests
     Private Shared ReadOnly Here As String = IO.Path.GetDirectoryName(GetType(Tests).Assembly.Location)
 
     Shared Sub New()
-        AP.iV()
+        Program.Initialize()
     End Sub
 
     Private Shared Function NewFolder() As String
@@ -65,9 +65,9 @@ Public Class Tests
         Dim d As String = NewFolder()
         library.UnpackDir = d & "\"
         Using Press("&Unpack and launch")
-            AP.pp()
+            Program.Unpack()
         End Using
-        AP.xs()
+        Program.DeleteCab()
         Assert.Equal("19.10.13.0", FileVersionInfo.GetVersionInfo(IO.Path.Combine(d, "Ixratec Places.exe")).FileVersion)
         ' The started application shows its window; closing it ends it.
         Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""^Ixratec Places$"" windowkill"))
@@ -77,9 +77,9 @@ Public Class Tests
     Sub UnpackIntoAFolderThatCantBeMadeThrows()
         library.UnpackDir = IO.Path.GetTempFileName() & "\"
         Using Press("&Unpack and launch")
-            Assert.Throws(Of IO.IOException)(Sub() AP.pp())
+            Assert.Throws(Of IO.IOException)(Sub() Program.Unpack())
         End Using
-        AP.xs()
+        Program.DeleteCab()
     End Sub
 
     <Fact>

@@ -1,31 +1,32 @@
 Imports System.Runtime.InteropServices, System.Threading, System.Diagnostics, System.Threading.Thread, BravoMex.library
-Friend Module AP
+Friend Module Program
     ''' <summary>
     ''' Used in every dialog title and message, and in the suggested report file name.
     ''' </summary>
-    Private Const eee As String = "Ixratec Places Unpack Frontend"
+    Private Const AppTitle As String = "Ixratec Places Unpack Frontend"
     Private Const ff_n As Byte = 0, ff_e As Byte = 1, ff_s As Byte = 2, ff_p As Byte = 128, ff_r As Byte = 128
-    Private uf As Byte, d As Integer
-    Private B2 As String, pth As String
+    Private uf As Byte, reported As Integer
+    Private cabPath As String, targetDir As String
     ''' <summary>
-    ''' Fatal path: asks whether to save a report, then always ends the process through xum.
+    ''' Fatal path: asks whether to save a report, then always ends the process through
+    ''' ReportAndExit.
     ''' </summary>
-    Private Sub xu(<[In]> z As Exception)
-        xum(z, eee & " experienced critical error and will now terminate." & vbCrLf & vbCrLf & "Save error report?", eee & " Critical Error", MsgBoxStyle.Critical)
+    Private Sub ReportCriticalError(ex As Exception)
+        ReportAndExit(ex, AppTitle & " experienced critical error and will now terminate." & vbCrLf & vbCrLf & "Save error report?", AppTitle & " Critical Error", MsgBoxStyle.Critical)
     End Sub
-    Private Sub xuq(<[In]> z As Exception)
-        xum(z, "Save error report?", eee & " Error Report")
+    Private Sub ReportError(ex As Exception)
+        ReportAndExit(ex, "Save error report?", AppTitle & " Error Report")
     End Sub
     ''' <summary>
-    ''' The Finally block always runs xs and exits with the exception's HRESULT, whether the user
-    ''' saves, declines or reporting fails.
+    ''' The Finally block always runs DeleteCab and exits with the exception's HRESULT, whether the
+    ''' user saves, declines or reporting fails.
     ''' </summary>
-    Private Sub xum(<[In]> z As Exception, c1 As String, t11 As String, Optional m As MsgBoxStyle = MsgBoxStyle.OkOnly)
-        Dim rr As Integer
+    Private Sub ReportAndExit(ex As Exception, message As String, title As String, Optional style As MsgBoxStyle = MsgBoxStyle.OkOnly)
+        Dim hresult As Integer
         Try
-            rr = Marshal.GetHRForException(z)
+            hresult = Marshal.GetHRForException(ex)
             ' The HRESULT also appears in the title; for example, -2147467259 shows as 0x80004005.
-            If MsgBox(c1, m Or MsgBoxStyle.MsgBoxSetForeground Or MsgBoxStyle.YesNo, t11 & " (0x" & Hex(rr) & ")") = MsgBoxResult.Yes Then
+            If MsgBox(message, style Or MsgBoxStyle.MsgBoxSetForeground Or MsgBoxStyle.YesNo, title & " (0x" & Hex(hresult) & ")") = MsgBoxResult.Yes Then
                 Try
                     Dim s As String
                     Dim sb As New Text.StringBuilder
@@ -79,11 +80,11 @@ Friend Module AP
                             ' Walks the whole InnerException chain and writes fields 0 to 9 for
                             ' each exception. A null StackTrace or TargetSite ends the walk and
                             ' leaves F3 after the partial entry.
-                            While z IsNot Nothing
-                                .AppendLine("0:" & z.Message)
-                                .AppendLine("1:" & z.GetType().ToString())
-                                .AppendLine("2:" & z.StackTrace.ToString())
-                                With z.TargetSite
+                            While ex IsNot Nothing
+                                .AppendLine("0:" & ex.Message)
+                                .AppendLine("1:" & ex.GetType().ToString())
+                                .AppendLine("2:" & ex.StackTrace.ToString())
+                                With ex.TargetSite
                                     sb.AppendLine("3:" & .Name)
                                     With .ReflectedType
                                         sb.AppendLine("4:" & .Name)
@@ -96,7 +97,7 @@ Friend Module AP
                                         sb.AppendLine("9:" & .Module.FullyQualifiedName)
                                     End With
                                 End With
-                                z = z.InnerException
+                                ex = ex.InnerException
                             End While
                         Catch
                             .AppendLine("F3")
@@ -115,16 +116,16 @@ Friend Module AP
                             s1.Filter = "Error report|*.txt"
                             ' Ticks make each suggested file name distinct, so repeated crashes
                             ' don't offer the same name.
-                            s1.FileName = eee & " error report (" & DateTime.Now.Ticks.ToString() & ").txt"
-                            s1.Title = "Save " & eee & " Error Report"
+                            s1.FileName = AppTitle & " error report (" & DateTime.Now.Ticks.ToString() & ").txt"
+                            s1.Title = "Save " & AppTitle & " Error Report"
                             If s1.ShowDialog() = DialogResult.OK Then
                                 IO.File.WriteAllText(s1.FileName, s)
                             Else
-                                MsgBox("Saving " & eee & " error report has been canceled.", , "Saving " & eee & " Error Report Canceled")
+                                MsgBox("Saving " & AppTitle & " error report has been canceled.", , "Saving " & AppTitle & " Error Report Canceled")
                             End If
                         End Using
                     Catch
-                        If MsgBox("Saving " & eee & " error report has failed." & vbCrLf & vbCrLf & "Try copying error report to the clipboard?", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo, "Saving " & eee & " Error Report Failure") = MsgBoxResult.Yes Then
+                        If MsgBox("Saving " & AppTitle & " error report has failed." & vbCrLf & vbCrLf & "Try copying error report to the clipboard?", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo, "Saving " & AppTitle & " Error Report Failure") = MsgBoxResult.Yes Then
                             Try
                                 With New DataObject()
                                     .SetText(s, TextDataFormat.UnicodeText)
@@ -134,30 +135,30 @@ Friend Module AP
                                     Clipboard.SetDataObject(s, True, 10, 100)
                                 End With
                             Catch
-                                MsgBox("Copying " & eee & " error report to the clipboard has failed.", MsgBoxStyle.Critical, "Copying " & eee & " Error Report Failure")
+                                MsgBox("Copying " & AppTitle & " error report to the clipboard has failed.", MsgBoxStyle.Critical, "Copying " & AppTitle & " Error Report Failure")
                             End Try
                         End If
                     End Try
                 Catch
-                    MsgBox("Generating " & eee & " error report has failed.", MsgBoxStyle.Critical, "Generating " & eee & " Error Report Failure")
+                    MsgBox("Generating " & AppTitle & " error report has failed.", MsgBoxStyle.Critical, "Generating " & AppTitle & " Error Report Failure")
                 End Try
             End If
         Finally
-            xs()
-            Environment.Exit(rr)
+            DeleteCab()
+            Environment.Exit(hresult)
         End Try
     End Sub
-    Private Sub xi(ex As Exception)
+    Private Sub HandleException(ex As Exception)
         ' Only the first exception to arrive reports and exits. Later ones, on any thread, block
         ' forever so they can't show a second dialog or race the exit.
-        If Interlocked.Exchange(d, 1) = 0 Then
+        If Interlocked.Exchange(reported, 1) = 0 Then
             ' The report's save dialog and clipboard need an STA thread, which a worker or pool
             ' thread is not, so its exception is reported on a new STA thread. Mono needs none, and
             ' there Exit can't end the process from another thread while this one waits here.
             If CurrentThread.GetApartmentState() = Threading.ApartmentState.STA OrElse Type.GetType("Mono.Runtime") IsNot Nothing Then
-                xu(ex)
+                ReportCriticalError(ex)
             Else
-                Dim t As New Thread(Sub() xu(ex))
+                Dim t As New Thread(Sub() ReportCriticalError(ex))
                 t.SetApartmentState(Threading.ApartmentState.STA)
                 t.Start()
                 t.Join()
@@ -166,17 +167,17 @@ Friend Module AP
             Sleep(-1)
         End If
     End Sub
-    Private Sub WM(s As Object, e As UnhandledExceptionEventArgs)
-        xi(e.ExceptionObject)
+    Private Sub OnUnhandledException(s As Object, e As UnhandledExceptionEventArgs)
+        HandleException(e.ExceptionObject)
     End Sub
-    Private Sub WE(s As Object, e As Threading.ThreadExceptionEventArgs)
-        xi(e.Exception)
+    Private Sub OnThreadException(s As Object, e As Threading.ThreadExceptionEventArgs)
+        HandleException(e.Exception)
     End Sub
     ''' <summary>
-    ''' Sets pth to medium integrity with icacls. It waits at most 5 seconds and ignores any
+    ''' Sets targetDir to medium integrity with icacls. It waits at most 5 seconds and ignores any
     ''' failure.
     ''' </summary>
-    Private Sub AQ()
+    Private Sub SetMediumIntegrity()
         Try
             Dim s As New ProcessStartInfo()
             s.UseShellExecute = False
@@ -185,7 +186,7 @@ Friend Module AP
             s.CreateNoWindow = True
             s.RedirectStandardOutput = True
             ' The path is quoted so spaces survive as one argument.
-            s.Arguments = """" & pth & """ /setintegritylevel M"
+            s.Arguments = """" & targetDir & """ /setintegritylevel M"
             Using p As Process = Process.Start(s)
                 p.WaitForExit(5000)
             End Using
@@ -196,58 +197,58 @@ Friend Module AP
     ''' Extracts through the Windows shell. Returns False on any exception, including when
     ''' Shell.Application isn't registered (GetTypeFromProgID throws because of True).
     ''' </summary>
-    Private Function ds(Fl As String, pth As String, A0 As String) As Boolean
+    Private Function ExtractWithShell(cab As String, targetDir As String, exe As String) As Boolean
         Try
-            Dim d As New Dictionary(Of String, Object)(16), f As Object, ft As Object, pt As Object
-            Dim os As String = "", sx As String, sp As String, ps As String
-            Dim Ot() As Object = New Object(0) {}, j_() As Object = New Object(1) {}, sl As Type, ml As Object, i As Integer
-            sl = Type.GetTypeFromProgID("Shell.Application", True)
-            If sl IsNot Nothing Then
-                ml = Activator.CreateInstance(sl)
-                If ml IsNot Nothing Then
-                    Ot(0) = Fl
-                    pt = sl.InvokeMember("NameSpace", System.Reflection.BindingFlags.InvokeMethod, Nothing, ml, Ot)
-                    If pt IsNot Nothing Then
-                        Ot(0) = pth
-                        ft = sl.InvokeMember("NameSpace", System.Reflection.BindingFlags.InvokeMethod, Nothing, ml, Ot)
-                        If ft IsNot Nothing Then
-                            f = ft
-                            ' Item paths start with Fl plus a separator. For Fl "C:\a.cab" (8
-                            ' chars), "C:\a.cab\sub\x.dll" gives sx "sub\x.dll". So pth must end
-                            ' with a separator.
-                            i = Fl.Length + 1
+            Dim folders As New Dictionary(Of String, Object)(16), folder As Object, target As Object, source As Object
+            Dim lastDir As String = "", relativePath As String, targetPath As String, pathName As String
+            Dim nameSpaceArgs() As Object = New Object(0) {}, copyArgs() As Object = New Object(1) {}, shellType As Type, shell As Object, prefixLength As Integer
+            shellType = Type.GetTypeFromProgID("Shell.Application", True)
+            If shellType IsNot Nothing Then
+                shell = Activator.CreateInstance(shellType)
+                If shell IsNot Nothing Then
+                    nameSpaceArgs(0) = cab
+                    source = shellType.InvokeMember("NameSpace", System.Reflection.BindingFlags.InvokeMethod, Nothing, shell, nameSpaceArgs)
+                    If source IsNot Nothing Then
+                        nameSpaceArgs(0) = targetDir
+                        target = shellType.InvokeMember("NameSpace", System.Reflection.BindingFlags.InvokeMethod, Nothing, shell, nameSpaceArgs)
+                        If target IsNot Nothing Then
+                            folder = target
+                            ' Item paths start with cab plus a separator. For cab "C:\a.cab" (8
+                            ' chars), "C:\a.cab\sub\x.dll" gives relativePath "sub\x.dll". So
+                            ' targetDir must end with a separator.
+                            prefixLength = cab.Length + 1
                             ' The same option flags are used for every CopyHere call; only slot 0
                             ' changes per item.
-                            j_(1) = 16 Or 256
-                            For Each oex As Object In CType(sl.InvokeMember("Items", Reflection.BindingFlags.InvokeMethod, Nothing, pt, Nothing), IEnumerable)
-                                ps = CType(sl.InvokeMember("Path", Reflection.BindingFlags.GetProperty, Nothing, oex, Nothing), String)
-                                sx = ps.Substring(i, ps.Length - i)
-                                sp = pth & sx
-                                ps = IO.Path.GetDirectoryName(sx)
-                                ' os holds the last item's directory, so runs of items in one
-                                ' folder skip the lookup. Each folder object is cached in d and
-                                ' opened once.
-                                If Not String.Equals(os, ps, StringComparison.OrdinalIgnoreCase) Then
-                                    os = ps
+                            copyArgs(1) = 16 Or 256
+                            For Each item As Object In shellType.InvokeMember("Items", Reflection.BindingFlags.InvokeMethod, Nothing, source, Nothing)
+                                pathName = shellType.InvokeMember("Path", Reflection.BindingFlags.GetProperty, Nothing, item, Nothing)
+                                relativePath = pathName.Substring(prefixLength, pathName.Length - prefixLength)
+                                targetPath = targetDir & relativePath
+                                pathName = IO.Path.GetDirectoryName(relativePath)
+                                ' lastDir holds the last item's directory, so runs of items in
+                                ' one folder skip the lookup. Each folder object is cached in
+                                ' folders and opened once.
+                                If Not String.Equals(lastDir, pathName, StringComparison.OrdinalIgnoreCase) Then
+                                    lastDir = pathName
                                     ' An empty directory means the item goes straight into the
                                     ' target root.
-                                    If String.IsNullOrEmpty(ps) Then
-                                        f = ft
-                                    ElseIf Not d.TryGetValue(os, f) Then
-                                        ps = pth & ps
-                                        If Not IO.Directory.Exists(ps) Then IO.Directory.CreateDirectory(ps)
-                                        Ot(0) = ps
-                                        f = sl.InvokeMember("NameSpace", System.Reflection.BindingFlags.InvokeMethod, Nothing, ml, Ot)
-                                        d.Add(os, f)
+                                    If String.IsNullOrEmpty(pathName) Then
+                                        folder = target
+                                    ElseIf Not folders.TryGetValue(lastDir, folder) Then
+                                        pathName = targetDir & pathName
+                                        If Not IO.Directory.Exists(pathName) Then IO.Directory.CreateDirectory(pathName)
+                                        nameSpaceArgs(0) = pathName
+                                        folder = shellType.InvokeMember("NameSpace", System.Reflection.BindingFlags.InvokeMethod, Nothing, shell, nameSpaceArgs)
+                                        folders.Add(lastDir, folder)
                                     End If
                                 End If
                                 ' Any existing target file is removed first; File.Delete does
                                 ' nothing when it is absent.
-                                IO.File.Delete(sp)
-                                j_(0) = oex
-                                sl.InvokeMember("CopyHere", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.IgnoreReturn, Nothing, f, j_)
+                                IO.File.Delete(targetPath)
+                                copyArgs(0) = item
+                                shellType.InvokeMember("CopyHere", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.IgnoreReturn, Nothing, folder, copyArgs)
                             Next
-                            Return IO.File.Exists(A0)
+                            Return IO.File.Exists(exe)
                         End If
                     End If
                 End If
@@ -259,13 +260,13 @@ Friend Module AP
     ''' <summary>
     ''' Extracts with the system expand tool, waiting with no timeout. Any exception returns False.
     ''' </summary>
-    Private Function dc(Fl As String, pth As String, A0 As String) As Boolean
+    Private Function ExtractWithExpand(cab As String, targetDir As String, exe As String) As Boolean
         Try
             Dim s As New ProcessStartInfo()
             With s
-                ' The last character of pth, its trailing separator, is dropped; for example,
-                ' "C:\out\" becomes "C:\out".
-                .Arguments = """" & Fl & """ -F:* """ & pth.Substring(0, pth.Length - 1) & """"
+                ' The last character of targetDir, its trailing separator, is dropped; for
+                ' example, "C:\out\" becomes "C:\out".
+                .Arguments = """" & cab & """ -F:* """ & targetDir.Substring(0, targetDir.Length - 1) & """"
                 .FileName = "expand"
                 .UseShellExecute = False
                 .WindowStyle = ProcessWindowStyle.Hidden
@@ -274,7 +275,7 @@ Friend Module AP
                 Using p As Process = Process.Start(s)
                     p.WaitForExit()
                 End Using
-                Return IO.File.Exists(A0)
+                Return IO.File.Exists(exe)
             End With
         Catch
         End Try
@@ -283,12 +284,12 @@ Friend Module AP
     ''' <summary>
     ''' Fills library's values before any form is made. A folder given as the first argument is fixed.
     ''' </summary>
-    Friend Sub iV()
+    Friend Sub Initialize()
         PackagePath = Application.ExecutablePath
         PackageDir = IO.Path.GetDirectoryName(PackagePath)
-        Dim a() As String = Environment.GetCommandLineArgs()
-        UnpackDirFixed = a.Length > 1
-        UnpackDir = If(UnpackDirFixed, a(1), PackageDir)
+        Dim args() As String = Environment.GetCommandLineArgs()
+        UnpackDirFixed = args.Length > 1
+        UnpackDir = If(UnpackDirFixed, args(1), PackageDir)
         If Not UnpackDir.EndsWith("\") Then UnpackDir &= "\"
         ElevationLevel = If(New Security.Principal.WindowsPrincipal(Security.Principal.WindowsIdentity.GetCurrent()).IsInRole(Security.Principal.WindowsBuiltInRole.Administrator), 2, 1)
         Using g As Drawing.Graphics = Drawing.Graphics.FromHwnd(IntPtr.Zero)
@@ -305,51 +306,53 @@ Friend Module AP
         ArrowCursor = Cursors.Arrow.Handle
     End Sub
     ''' <summary>
-    ''' Shows the dialog and, on OK, unpacks the cab resource into pth and starts the executable there.
+    ''' Shows the dialog and, on OK, unpacks the cab resource into targetDir and starts the
+    ''' executable there.
     ''' </summary>
-    Friend Sub pp()
+    Friend Sub Unpack()
         Using f As New dialog
             If f.ShowDialog() <> DialogResult.OK Then Return
         End Using
         ' GetFullPath keeps the trailing separator, and gives the form that started tools take.
-        pth = IO.Path.GetFullPath(UnpackDir)
-        Dim A0 As String = pth & "Ixratec Places.exe"
-        B2 = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".cab")
-        Using r As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("payload.cab"), w As IO.Stream = IO.File.Create(B2)
+        targetDir = IO.Path.GetFullPath(UnpackDir)
+        Dim exe As String = targetDir & "Ixratec Places.exe"
+        cabPath = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".cab")
+        Using r As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("payload.cab"), w As IO.Stream = IO.File.Create(cabPath)
             r.CopyTo(w)
         End Using
-        If Not (ds(B2, pth, A0) OrElse dc(B2, pth, A0)) Then Throw New IO.IOException("Unpacking into " & pth & " has failed.")
-        AQ()
-        Dim s As New ProcessStartInfo(A0)
-        s.WorkingDirectory = pth
+        If Not (ExtractWithShell(cabPath, targetDir, exe) OrElse ExtractWithExpand(cabPath, targetDir, exe)) Then Throw New IO.IOException("Unpacking into " & targetDir & " has failed.")
+        SetMediumIntegrity()
+        Dim s As New ProcessStartInfo(exe)
+        s.WorkingDirectory = targetDir
         Using Process.Start(s)
         End Using
     End Sub
-    Friend Sub xs()
-        If B2 IsNot Nothing AndAlso IO.File.Exists(B2) Then IO.File.Delete(B2)
+    Friend Sub DeleteCab()
+        If cabPath IsNot Nothing AndAlso IO.File.Exists(cabPath) Then IO.File.Delete(cabPath)
     End Sub
     <STAThread>
     <Security.Permissions.SecurityPermission(Security.Permissions.SecurityAction.Demand, Flags:=Security.Permissions.SecurityPermissionFlag.ControlAppDomain)>
     Friend Sub Main()
         ' Registered before anything else, so failures during startup still reach the report.
-        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf WM
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf OnUnhandledException
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         ' With ThrowException, exceptions on the UI thread are not handled by Application; they
-        ' reach UnhandledException and so WM. Mono raises them as ThreadException instead, so WE
-        ' reports them there.
+        ' reach UnhandledException and so OnUnhandledException. Mono raises them as ThreadException
+        ' instead, so OnThreadException reports them there.
         Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException, False)
-        AddHandler Application.ThreadException, AddressOf WE
+        AddHandler Application.ThreadException, AddressOf OnThreadException
         Try
             Try
-                iV()
-                pp()
+                Initialize()
+                Unpack()
             Finally
-                ' xs runs before xu, so it still runs even if reporting ends the process.
-                xs()
+                ' DeleteCab runs before ReportCriticalError, so it still runs even if reporting ends
+                ' the process.
+                DeleteCab()
             End Try
         Catch ex As Exception
-            xu(ex)
+            ReportCriticalError(ex)
         End Try
     End Sub
 End Module
