@@ -3,19 +3,19 @@ Imports System.Runtime.InteropServices
 
 Friend NotInheritable Class dialog
 Inherits BravoMex.Controls.Form
-	Private WithEvents	pn As New BravoMex.Controls.Button
-	Private WithEvents	btn2 As New Button
-	Private WithEvents	ds As New Button
+	Private WithEvents	btnUnpack As New BravoMex.Controls.Button
+	Private WithEvents	btnCancel As New Button
+	Private WithEvents	btnBrowse As New Button
 	''' <summary>
 	''' This box is read-only, so the folder changes only through the "..." browse dialog.
 	''' </summary>
-	Private WithEvents	dir As New TextBox
+	Private WithEvents	txtDir As New TextBox
 
-	Private WithEvents	npnl1 As New BravoMex.Controls.LineSeparator
-	Private	eln As New Label
-	Private	hl1 As New BravoMex.Controls.HeaderLabelIcon
-	Private	ici As New BravoMex.Controls.Icon
-	Private WithEvents	lci As New BravoMex.Controls.LinkLabel
+	Private WithEvents	separator As New BravoMex.Controls.LineSeparator
+	Private	lblDir As New Label
+	Private	header As New BravoMex.Controls.HeaderLabelIcon
+	Private	picIcon As New BravoMex.Controls.Icon
+	Private WithEvents	lnkLicense As New BravoMex.Controls.LinkLabel
 
 	Private Const	NameCollisionText As String = "One of package filenames collides with archive filename."
 	Private Const	NameCollisionCaption As String = "Name Collision"
@@ -33,120 +33,121 @@ Inherits BravoMex.Controls.Form
 	Public Sub New()
 	MyClass.SuspendLayout()
 
-	dir.Location = library.ScaledPoint(143, 86)
-	dir.ReadOnly = True
-	dir.Size = library.ScaledSize(254, 20)
-	dir.TabIndex = 3
-	dir.TabStop = false
-	dir.Text = library.UnpackDir
-	ds.Location = library.ScaledPoint(402, 85)
-	ds.Size = library.ScaledSize(34, 24)
-	ds.TabIndex = 4
-	ds.Text = "..."
-	ds.UseVisualStyleBackColor = true
-	if library.UnpackDirFixed Then ds.Enabled = false
+	txtDir.Location = library.ScaledPoint(143, 86)
+	txtDir.ReadOnly = True
+	txtDir.Size = library.ScaledSize(254, 20)
+	txtDir.TabIndex = 3
+	txtDir.TabStop = false
+	txtDir.Text = library.UnpackDir
+	btnBrowse.Location = library.ScaledPoint(402, 85)
+	btnBrowse.Size = library.ScaledSize(34, 24)
+	btnBrowse.TabIndex = 4
+	btnBrowse.Text = "..."
+	btnBrowse.UseVisualStyleBackColor = true
+	if library.UnpackDirFixed Then btnBrowse.Enabled = false
 
-	btn2.DialogResult = DialogResult.Cancel
-	btn2.Location = library.ScaledPoint(227, 124)
-	btn2.Size = library.ScaledSize(67, 23)
-	btn2.TabIndex = 2
-	pn.TabStop = true
-	btn2.Text = "C&ancel"
-	btn2.UseVisualStyleBackColor = true
-	pn.Location = library.ScaledPoint(300, 124)
-	pn.Size = library.ScaledSize(136, 23)
-	pn.TabIndex = 1
-	pn.TabStop = true
-	pn.Text = "&Unpack and launch"
-	pn.UseVisualStyleBackColor = true
-	' Must follow pn.Text, which states the action the header question asks about.
-	if library.ElevationLevel>1 then pn.ff()
+	btnCancel.DialogResult = DialogResult.Cancel
+	btnCancel.Location = library.ScaledPoint(227, 124)
+	btnCancel.Size = library.ScaledSize(67, 23)
+	btnCancel.TabIndex = 2
+	btnUnpack.TabStop = true
+	btnCancel.Text = "C&ancel"
+	btnCancel.UseVisualStyleBackColor = true
+	btnUnpack.Location = library.ScaledPoint(300, 124)
+	btnUnpack.Size = library.ScaledSize(136, 23)
+	btnUnpack.TabIndex = 1
+	btnUnpack.TabStop = true
+	btnUnpack.Text = "&Unpack and launch"
+	btnUnpack.UseVisualStyleBackColor = true
+	' Must follow btnUnpack.Text, which states the action the header question asks about.
+	if library.ElevationLevel>1 then btnUnpack.ff()
 
-	eln.Location = library.ScaledPoint(12, 84)
-	eln.Size = library.ScaledSize(126, 24)
-	eln.TabIndex = 3
-	eln.Text = "Application directory:"
-	eln.TextAlign = System.Drawing.ContentAlignment.MiddleRight
+	lblDir.Location = library.ScaledPoint(12, 84)
+	lblDir.Size = library.ScaledSize(126, 24)
+	lblDir.TabIndex = 3
+	lblDir.Text = "Application directory:"
+	lblDir.TextAlign = System.Drawing.ContentAlignment.MiddleRight
 
-	lci.SuspendLayout()
-	lci.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
-	lci.Location = library.ScaledPoint(56, 181)
-	lci.Size = library.ScaledSize(380, 42)
-	lci.TabIndex = 0
-	lci.Text = "By using this application you acknowledge and agree with terms of its license agreement. Read license agreement."
-	' Link offsets index into lci.Text: "license agreement" starts at 70 and runs 17 characters,
+	lnkLicense.SuspendLayout()
+	lnkLicense.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+	lnkLicense.Location = library.ScaledPoint(56, 181)
+	lnkLicense.Size = library.ScaledSize(380, 42)
+	lnkLicense.TabIndex = 0
+	lnkLicense.Text = "By using this application you acknowledge and agree with terms of its license agreement. Read license agreement."
+	' Link offsets index into lnkLicense.Text: "license agreement" starts at 70 and runs 17 characters,
 	' and "Read license agreement" starts at 89 and runs 22 characters. Both must be recounted if
 	' the text changes.
-	With lci.Links
+	With lnkLicense.Links
 		.Add(70,   17)
 		.Add(89, 22)
 	End With
-	lci.ResumeLayout(false)
+	lnkLicense.ResumeLayout(false)
 	
-	ici.Location = library.ScaledPoint(12, 184)
-	ici.Margin = library.ScaledPadding(3, 14, 3, 14)
-	ici.Size = library.ScaledSize(32, 32)
-	ici.TabIndex = 1
-	ici.TabStop = false
+	picIcon.Location = library.ScaledPoint(12, 184)
+	picIcon.Margin = library.ScaledPadding(3, 14, 3, 14)
+	picIcon.Size = library.ScaledSize(32, 32)
+	picIcon.TabIndex = 1
+	picIcon.TabStop = false
 
-	hl1.Dock = System.Windows.Forms.DockStyle.Top
-	hl1.ForeColor = Drawing.Color.White
-	hl1.Location = library.ScaledPoint(0, 0)
-	hl1.Size = library.ScaledSize(450, 52)
-	hl1.TabIndex = 2
-	hl1.TabStop = false
+	header.Dock = System.Windows.Forms.DockStyle.Top
+	header.ForeColor = Drawing.Color.White
+	header.Location = library.ScaledPoint(0, 0)
+	header.Size = library.ScaledSize(450, 52)
+	header.TabIndex = 2
+	header.TabStop = false
 
-	npnl1.Location = library.ScaledPoint(0, 165)
-	npnl1.Size = library.ScaledSize(450, 2)
-	npnl1.TabIndex = 5
-	npnl1.TabStop = false
+	separator.Location = library.ScaledPoint(0, 165)
+	separator.Size = library.ScaledSize(450, 2)
+	separator.TabIndex = 5
+	separator.TabStop = false
 
 	ClientSize = library.ScaledSize(450, 232)
 	With Me.Controls
-		.Add(ici)
-		.Add(hl1)
-		.Add(eln)
-		.Add(lci)
-		.Add(npnl1)
-		.Add(btn2)
-		.Add(pn)
-		.Add(dir)
-		.Add(ds)
+		.Add(picIcon)
+		.Add(header)
+		.Add(lblDir)
+		.Add(lnkLicense)
+		.Add(separator)
+		.Add(btnCancel)
+		.Add(btnUnpack)
+		.Add(txtDir)
+		.Add(btnBrowse)
 	End With
 	MaximizeBox = false
 	MinimizeBox = false
 	MyClass.Font = library.DialogFont
 	SizeGripStyle = SizeGripStyle.Hide
 	StartPosition = FormStartPosition.CenterScreen
-	' Runs after hl1 and pn have been added, because it sets their colour, text and focus.
+	' Runs after header and btnUnpack have been added, because it sets their colour, text and
+	' focus.
 	UpdateHeader()
 	MyClass.ResumeLayout(true)
 	End Sub
 
 	Sub UpdateHeader()
-	Dim bp, bv, bSize2 As IntPtr
+	Dim buffer, fixedInfo, fixedInfoLength As IntPtr
 
 	Try
-		Dim vs As String = library.UnpackDir & "Ixratec Places.exe"
+		Dim exePath As String = library.UnpackDir & "Ixratec Places.exe"
 		' A size of 0 means the executable is missing or has no version resource, which falls
 		' through to a fresh unpack.
-		Dim bSize As Integer = library.GetFileVersionInfoSize(vs, IntPtr.Zero)
-		If bSize > 0 Then
+		Dim infoSize As Integer = library.GetFileVersionInfoSize(exePath, IntPtr.Zero)
+		If infoSize > 0 Then
 			Dim MajorVersion, MinorVersion, BuildVersion, RevisionVersion As Short
 
 			Try
-			bp	= Marshal.AllocHGlobal(bSize)
+			buffer	= Marshal.AllocHGlobal(infoSize)
 
-			If library.GetFileVersionInfo(vs, 0, bSize, bp) Then
-			' bv points inside the bp buffer, so all reads must finish before the Finally block
-			' frees bp. GoTo leaves through the Finally block, so bp is freed on every path.
-			If library.VerQueryValue(bp, "\", bv, bSize2) Then
+			If library.GetFileVersionInfo(exePath, 0, infoSize, buffer) Then
+			' fixedInfo points inside buffer, so all reads must finish before the Finally block frees
+			' buffer. GoTo leaves through the Finally block, so buffer is freed on every path.
+			If library.VerQueryValue(buffer, "\", fixedInfo, fixedInfoLength) Then
 				' These read 16-bit words from the fixed version block returned for "\". Short is
 				' signed, so a word above 32767 reads as negative.
-				MajorVersion	= Marshal.ReadInt16(bv, 18)
-				MinorVersion	= Marshal.ReadInt16(bv, 16)
-				BuildVersion	= Marshal.ReadInt16(bv, 22)
-				RevisionVersion	= Marshal.ReadInt16(bv, 20)
+				MajorVersion	= Marshal.ReadInt16(fixedInfo, 18)
+				MinorVersion	= Marshal.ReadInt16(fixedInfo, 16)
+				BuildVersion	= Marshal.ReadInt16(fixedInfo, 22)
+				RevisionVersion	= Marshal.ReadInt16(fixedInfo, 20)
 			Else
 				GoTo Unpack
 			End If
@@ -155,27 +156,27 @@ Inherits BravoMex.Controls.Form
 			End If
 
 			Finally
-			If IntPtr.Zero<>bp Then Marshal.FreeHGlobal(bp)
+			If IntPtr.Zero<>buffer Then Marshal.FreeHGlobal(buffer)
 			End Try
 
 			If MajorVersion = 19 AndAlso MinorVersion = 10 AndAlso BuildVersion = 13 AndAlso RevisionVersion = 0 Then
-				hl1.BackColor = library.UnpackAgainColor
-				hl1.Text = UnpackAgainQuestion
+				header.BackColor = library.UnpackAgainColor
+				header.Text = UnpackAgainQuestion
 				Me.Text = UnpackAgainTitle
 			ElseIf MajorVersion > 2000 OrElse MajorVersion < 19 OrElse
 				(MajorVersion = 19 AndAlso (MinorVersion < 10 OrElse
 				(MinorVersion = 10 AndAlso (BuildVersion < 13 OrElse
 				(BuildVersion = 13 AndAlso RevisionVersion <= 13))))) Then
-				hl1.BackColor = library.UpdateColor
-				hl1.Text = UpdateQuestion
+				header.BackColor = library.UpdateColor
+				header.Text = UpdateQuestion
 				Me.Text = UpdateTitle
 			Else
-				hl1.BackColor = library.RevertColor
-				hl1.Text = RevertQuestion
+				header.BackColor = library.RevertColor
+				header.Text = RevertQuestion
 				Me.Text = RevertTitle
 			End If
 
-			pn.Focus()
+			btnUnpack.Focus()
 			Exit Sub
 		End If
 	Catch
@@ -184,40 +185,40 @@ Inherits BravoMex.Controls.Form
 
 ' Also reached after any exception above, because the Catch block only swallows it.
 Unpack:
-	hl1.BackColor = library.UnpackColor
-	hl1.Text = UnpackQuestion
+	header.BackColor = library.UnpackColor
+	header.Text = UnpackQuestion
 	Me.Text = UnpackTitle
-	pn.Focus()
+	btnUnpack.Focus()
 	End Sub
 
 
-	Private Sub DirPreviewKeyDown(ByVal AJ As Object, ByVal e As PreviewKeyDownEventArgs) Handles dir.PreviewKeyDown
+	Private Sub DirPreviewKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs) Handles txtDir.PreviewKeyDown
 	Select Case e.KeyCode
 	Case Keys.Enter
 		' Enter here accepts as the unpack button does, through its name collision check.
-		UnpackClick(AJ, e)
+		UnpackClick(sender, e)
 	Case Keys.Escape
 		Me.Close()
 	End Select
 	End Sub
 
-	Private Sub DialogKeyDown(ByVal AJ As Object, ByVal e As PreviewKeyDownEventArgs) Handles btn2.PreviewKeyDown,ds.PreviewKeyDown,pn.PreviewKeyDown
+	Private Sub DialogKeyDown(ByVal sender As Object, ByVal e As PreviewKeyDownEventArgs) Handles btnCancel.PreviewKeyDown,btnBrowse.PreviewKeyDown,btnUnpack.PreviewKeyDown
 	If e.KeyCode = Keys.Escape then Me.Close()
 	End Sub
 
 	Private Sub CancelClick(ByVal s as object, ByVal e as EventArgs) _
-	Handles btn2.Click
+	Handles btnCancel.Click
 	Me.Close()
 	End Sub
 
 
 	Private Sub LicenseLinkClicked(ByVal s as Object, ByVal e as LinkLabelLinkClickedEventArgs) _
-	Handles lci.LinkClicked
+	Handles lnkLicense.LinkClicked
 	If e.Button=MouseButtons.Left then
 
-	Dim AbsolutePath As String = "http://www.vendor.example/Licenses/general.htm"
+	Dim url As String = "http://www.vendor.example/Licenses/general.htm"
 
-	Using dlg		= New dialogNavigate(AbsolutePath)
+	Using dlg		= New dialogNavigate(url)
 	' Only an explicit Yes in the privacy notice opens the page. No, Escape or closing the notice
 	' returns here.
 	If Not DialogResult.Yes = dlg.ShowDialog(Nothing) then
@@ -227,11 +228,11 @@ Unpack:
 
 	' Using accepts Nothing, which Process.Start can return for a URL.
 	Try
-	Using Process.Start(AbsolutePath)
+	Using Process.Start(url)
 	End Using
 	Catch ex As ComponentModel.Win32Exception
 	' Mono can't hand an address to the desktop itself; its xdg-open opens it in the browser.
-	Using Process.Start("xdg-open", """" & AbsolutePath & """")
+	Using Process.Start("xdg-open", """" & url & """")
 	End Using
 	End Try
 
@@ -239,39 +240,39 @@ Unpack:
 	End Sub
 
 
-	Private Sub UnpackClick(ByVal AJ As Object, ByVal e As System.EventArgs) Handles pn.Click
+	Private Sub UnpackClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUnpack.Click
 	Try
 	' An empty or invalid path throws here, and the Catch block leaves the dialog open.
-	Dim NPD = Path.GetFullPath(dir.Text)
+	Dim newDir = Path.GetFullPath(txtDir.Text)
 	' A trailing backslash is required before the executable name is appended. Example: C:\Apps
 	' becomes C:\Apps\.
-	If NPD.Chars(NPD.Length - 1)<>"\"c Then _
-	NPD &= "\"
+	If newDir.Chars(newDir.Length - 1)<>"\"c Then _
+	newDir &= "\"
 
-	If library.PackagePath.Equals(NPD & "Ixratec Places.exe", StringComparison.OrdinalIgnoreCase) Then
+	If library.PackagePath.Equals(newDir & "Ixratec Places.exe", StringComparison.OrdinalIgnoreCase) Then
 
-	Dim sy = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
-	If MsgBoxResult.Retry = sy Then
+	Dim answer = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
+	If MsgBoxResult.Retry = answer Then
 		Using fd As New FolderBrowserDialog
 		fd.Description = SelectDirectoryDescription
 
 		' Repeats until a folder without a collision is chosen (Exit Do), or the user cancels
 		' (Exit Sub).
 		Do
-		fd.SelectedPath = NPD
+		fd.SelectedPath = newDir
 
 		Select Case fd.ShowDialog(Me)
 		Case DialogResult.OK
 
-			NPD = Path.GetFullPath(fd.SelectedPath)
-			If NPD.Chars(NPD.Length - 1)<>"\"c Then _
-			NPD &= "\"
+			newDir = Path.GetFullPath(fd.SelectedPath)
+			If newDir.Chars(newDir.Length - 1)<>"\"c Then _
+			newDir &= "\"
 	
-			If Not library.PackagePath.Equals(NPD & "Ixratec Places" & ".exe", StringComparison.OrdinalIgnoreCase) Then
+			If Not library.PackagePath.Equals(newDir & "Ixratec Places.exe", StringComparison.OrdinalIgnoreCase) Then
 				Exit Do
 			Else
-				sy = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
-				If MsgBoxResult.Retry = sy Then Continue Do Else Exit Sub
+				answer = MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption)
+				If MsgBoxResult.Retry = answer Then Continue Do Else Exit Sub
 			End If
 
 		Case Else
@@ -280,14 +281,14 @@ Unpack:
 		Loop Until False
 		End Using
 
-		library.UnpackDir = NPD
+		library.UnpackDir = newDir
 
 	Else
 		Exit Sub
 	End If
 	End If
 
-	dir.Text = NPD
+	txtDir.Text = newDir
 	DialogResult = DialogResult.OK
 	MyClass.Close()
 	Catch
@@ -297,20 +298,20 @@ Unpack:
 	End Sub
 
 	Private Sub BrowseClick(ByVal s As Object, ByVal e As System.EventArgs) _
-	Handles ds.Click
+	Handles btnBrowse.Click
 		Try
 		Using fd		= New FolderBrowserDialog
 		fd.Description	= SelectDirectoryDescription
-		Dim NPD As String
+		Dim newDir As String
 		Do
-		fd.SelectedPath = dir.Text
+		fd.SelectedPath = txtDir.Text
 		Select Case fd.ShowDialog(Me)
 		Case System.Windows.Forms.DialogResult.OK
-			NPD	= Path.GetFullPath(fd.SelectedPath)
+			newDir	= Path.GetFullPath(fd.SelectedPath)
 
-			If Not NPD.Chars(NPD.Length - 1)="\"c Then _
-			NPD &= "\"
-			If Not library.PackagePath.Equals(NPD & "Ixratec Places" & ".exe", StringComparison.OrdinalIgnoreCase) Then
+			If Not newDir.Chars(newDir.Length - 1)="\"c Then _
+			newDir &= "\"
+			If Not library.PackagePath.Equals(newDir & "Ixratec Places.exe", StringComparison.OrdinalIgnoreCase) Then
 				Exit Do
 			End If
 			If MsgBox(NameCollisionText, MsgBoxStyle.RetryCancel, NameCollisionCaption) <> MsgBoxResult.Retry Then
@@ -321,10 +322,10 @@ Unpack:
 			Exit Sub
 		End Select
 		Loop Until False
-		dir.Text = NPD
+		txtDir.Text = newDir
 		' library.UnpackDir must be set before UpdateHeader, which reads the installed version from
 		' this folder.
-		library.UnpackDir = NPD
+		library.UnpackDir = newDir
 		UpdateHeader()
 		End Using
 		Catch
