@@ -60,7 +60,7 @@ Inherits BravoMex.Controls.Form
 	btnUnpack.Text = "&Unpack and launch"
 	btnUnpack.UseVisualStyleBackColor = true
 	' Must follow btnUnpack.Text, which states the action the header question asks about.
-	if library.ElevationLevel>1 then btnUnpack.ff()
+	if library.ElevationLevel>1 then btnUnpack.ShowShield()
 
 	lblDir.Location = library.ScaledPoint(12, 84)
 	lblDir.Size = library.ScaledSize(126, 24)
