@@ -28,7 +28,7 @@ Friend Module Program
             ' The HRESULT also appears in the title; for example, -2147467259 shows as 0x80004005.
             If MsgBox(message, style Or MsgBoxStyle.MsgBoxSetForeground Or MsgBoxStyle.YesNo, title & " (0x" & Hex(hresult) & ")") = MsgBoxResult.Yes Then
                 Try
-                    Dim s As String
+                    Dim report As String
                     Dim sb As New Text.StringBuilder
                     With sb
                         ' Each section has its own Try, so a failure writes a marker (F0 to F3)
@@ -104,22 +104,22 @@ Friend Module Program
                         End Try
 
                         If .Length = 0 Then Throw New ArgumentNullException()
-                        s = .ToString()
+                        report = .ToString()
                     End With
 
                     Try
-                        Using s1 As New SaveFileDialog()
-                            s1.AutoUpgradeEnabled = True
-                            s1.AddExtension = True
-                            s1.CreatePrompt = False
-                            s1.OverwritePrompt = True
-                            s1.Filter = "Error report|*.txt"
+                        Using saveDialog As New SaveFileDialog()
+                            saveDialog.AutoUpgradeEnabled = True
+                            saveDialog.AddExtension = True
+                            saveDialog.CreatePrompt = False
+                            saveDialog.OverwritePrompt = True
+                            saveDialog.Filter = "Error report|*.txt"
                             ' Ticks make each suggested file name distinct, so repeated crashes
                             ' don't offer the same name.
-                            s1.FileName = AppTitle & " error report (" & DateTime.Now.Ticks.ToString() & ").txt"
-                            s1.Title = "Save " & AppTitle & " Error Report"
-                            If s1.ShowDialog() = DialogResult.OK Then
-                                IO.File.WriteAllText(s1.FileName, s)
+                            saveDialog.FileName = AppTitle & " error report (" & DateTime.Now.Ticks.ToString() & ").txt"
+                            saveDialog.Title = "Save " & AppTitle & " Error Report"
+                            If saveDialog.ShowDialog() = DialogResult.OK Then
+                                IO.File.WriteAllText(saveDialog.FileName, report)
                             Else
                                 MsgBox("Saving " & AppTitle & " error report has been canceled.", , "Saving " & AppTitle & " Error Report Canceled")
                             End If
@@ -128,11 +128,11 @@ Friend Module Program
                         If MsgBox("Saving " & AppTitle & " error report has failed." & vbCrLf & vbCrLf & "Try copying error report to the clipboard?", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo, "Saving " & AppTitle & " Error Report Failure") = MsgBoxResult.Yes Then
                             Try
                                 With New DataObject()
-                                    .SetText(s, TextDataFormat.UnicodeText)
+                                    .SetText(report, TextDataFormat.UnicodeText)
                                     ' True keeps the text on the clipboard after the process
                                     ' exits, which it does right away. The copy is tried up to 10
                                     ' times, 100 ms apart.
-                                    Clipboard.SetDataObject(s, True, 10, 100)
+                                    Clipboard.SetDataObject(report, True, 10, 100)
                                 End With
                             Catch
                                 MsgBox("Copying " & AppTitle & " error report to the clipboard has failed.", MsgBoxStyle.Critical, "Copying " & AppTitle & " Error Report Failure")
