@@ -37,11 +37,20 @@ Public Class Tests
         Return t
     End Function
 
+    ''' <summary>
+    ''' Runs xdotool. It ends with 1 on an X error, as when a window goes away while it searches; the
+    ''' search is then run again.
+    ''' </summary>
     Private Shared Function Xdotool(args As String) As Integer
-        Using p As Process = Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False})
-            If Not p.WaitForExit(60000) Then p.Kill()
-            Return If(p.HasExited, p.ExitCode, -1)
-        End Using
+        Dim code As Integer
+        For attempt As Integer = 1 To 3
+            Using p As Process = Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False})
+                If Not p.WaitForExit(60000) Then p.Kill()
+                code = If(p.HasExited, p.ExitCode, -1)
+            End Using
+            If code <> 1 Then Exit For
+        Next
+        Return code
     End Function
 
     <Fact>
@@ -96,8 +105,9 @@ Public Class Tests
         Dim report As String = IO.Path.Combine(NewFolder(), "report.txt")
         Using p As Process = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(Here, "BravoMex.exe") & """ """ & IO.Path.GetTempFileName() & """") With {.UseShellExecute = False})
             Try
-                Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""^Unpack Ixratec Places$"" mousemove --window %1 100 100 sleep 0.5 key alt+u"))
-                Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""Critical Error"" mousemove --window %1 50 50 sleep 0.5 key Return"))
+                ' Mono names each control's window by its text, so the buttons are found and clicked.
+                Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""^&Unpack and launch$"" mousemove --window %1 5 5 sleep 0.5 click 1"))
+                Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""^Yes$"" mousemove --window %1 5 5 sleep 0.5 click 1"))
                 ' The suggested file name shows once the save dialog is ready; the path replaces it.
                 Assert.Equal(0, Xdotool("search --sync --onlyvisible --name ""error report \(.*\)\.txt$"" mousemove --window %1 5 5 click 1 key ctrl+a type """ & report & """"))
                 Xdotool("key Return")
